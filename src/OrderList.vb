@@ -165,6 +165,7 @@ Public Class OrderList
         End Get
     End Property
     Public Sub CopyTo(ByVal array As System.Array, ByVal index As Integer) Implements System.Collections.ICollection.CopyTo
+        CType(mcolOrderLines, System.Collections.ICollection).CopyTo(array, index)
     End Sub
     Public ReadOnly Property IsSynchronized() As Boolean Implements System.Collections.ICollection.IsSynchronized
         Get
@@ -173,7 +174,7 @@ Public Class OrderList
     End Property
     Public ReadOnly Property SyncRoot() As Object Implements System.Collections.ICollection.SyncRoot
         Get
-            Return Nothing
+            Return CType(mcolOrderLines, System.Collections.ICollection).SyncRoot
         End Get
     End Property
     Public Function GetEnumerator() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator

@@ -136,4 +136,15 @@ Public Class OrderListTests
         Assert.Equal("", line.Properties("Row"))
         Assert.Equal(2, line.PropertyCount())
     End Sub
+
+    <Fact>
+    Public Sub CopyToCopiesTheLinesInOrderAndSyncRootIsNotNothing()
+        Dim order As OrderList = TwoTicketOrder()
+        Dim copy As New ArrayList(order)
+        Assert.Equal({order.Item("t1"), order.Item("i1")}, copy.ToArray())
+        Dim shifted(2) As Object
+        order.CopyTo(shifted, 1)
+        Assert.Equal({Nothing, order.Item("t1"), order.Item("i1")}, shifted)
+        Assert.NotNull(order.SyncRoot)
+    End Sub
 End Class
