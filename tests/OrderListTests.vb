@@ -11,7 +11,7 @@ Public Class OrderListTests
         Return line
     End Function
 
-    Private Shared Function TwoTicketOrder() As OrderList
+    Private Shared Function TicketAndItemOrder() As OrderList
         Dim order As New OrderList
         order.Add(NewLine(OrderList.LineType.Ticket, "Event", "Concert", "TransT_intNoOfSeats", "2"), "t1")
         order.Add(NewLine(OrderList.LineType.Item, "Item", "Programme", "TransI_decNoOfItems", "1"), "i1")
@@ -30,7 +30,7 @@ Public Class OrderListTests
 
     <Fact>
     Public Sub ItemRemoveCountAndForEachFindAndDropLines()
-        Dim order As OrderList = TwoTicketOrder()
+        Dim order As OrderList = TicketAndItemOrder()
         Assert.Equal("Programme", CType(order.Item("i1"), OrderLine)("Item"))
         order.Remove("t1")
         Assert.Equal(1, order.Count)
@@ -43,7 +43,7 @@ Public Class OrderListTests
 
     <Fact>
     Public Sub SerializeWritesHeaderAndLinesAndNothingForAnEmptyOrder()
-        Dim xml As String = TwoTicketOrder().Serialize(New Dictionary(Of String, String) From {{"customer", "C-1"}})
+        Dim xml As String = TicketAndItemOrder().Serialize(New Dictionary(Of String, String) From {{"customer", "C-1"}})
         Dim doc As New Xml.XmlDocument
         doc.LoadXml(xml)
         Assert.NotEmpty(doc.SelectSingleNode("order/orderheader/serializeddatetime").InnerText)
@@ -56,7 +56,7 @@ Public Class OrderListTests
 
     <Fact>
     Public Sub LoadFromXmlReadsWhatSerializeWrote()
-        Dim received As New OrderList(TwoTicketOrder().Serialize())
+        Dim received As New OrderList(TicketAndItemOrder().Serialize())
         Assert.Equal(2, received.Count)
         Dim ticket As OrderLine = received.Cast(Of OrderLine)().First()
         Assert.Equal(OrderList.LineType.Ticket, ticket.LineType)
@@ -67,7 +67,7 @@ Public Class OrderListTests
 
     <Fact>
     Public Sub LoadFromXmlReadsEmptyValuesAndUnknownTypesAndEmptiesOnBadXml()
-        Dim order As OrderList = TwoTicketOrder()
+        Dim order As OrderList = TicketAndItemOrder()
         order.LoadFromXML("<order><orderline><type>Voucher</type><linekey>v1</linekey>" &
                           "<orderlineelement><name>Note</name><value /></orderlineelement></orderline></order>")
         Dim line As OrderLine = order.Cast(Of OrderLine)().Single()
@@ -139,7 +139,7 @@ Public Class OrderListTests
 
     <Fact>
     Public Sub CopyToCopiesTheLinesInOrderAndSyncRootIsNotNothing()
-        Dim order As OrderList = TwoTicketOrder()
+        Dim order As OrderList = TicketAndItemOrder()
         Dim copy As New ArrayList(order)
         Assert.Equal({order.Item("t1"), order.Item("i1")}, copy.ToArray())
         Dim shifted(2) As Object
