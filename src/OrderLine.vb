@@ -96,9 +96,9 @@ Public Class OrderLine
             Return False
         End If
 
-        ' Only this line's names are checked, and a name absent from the other line reads as
-        ' "" there. A line can therefore match another that carries extra properties.
-        For Each strProperty In Me.mhshProperties.Keys
+        ' The names of both lines are checked, and a name absent from one line reads as ""
+        ' there.
+        For Each strProperty In Me.mhshProperties.Keys.Cast(Of String).Union(OtherOrderLine.mhshProperties.Keys.Cast(Of String))
             strValue = Me.mhshProperties.Item(strProperty)
             If OtherOrderLine(strProperty) <> strValue Then
                 Return False
@@ -116,7 +116,7 @@ Public Class OrderLine
             Return False
         End If
 
-        For Each strProperty In Me.mhshProperties.Keys
+        For Each strProperty In Me.mhshProperties.Keys.Cast(Of String).Union(OtherOrderLine.mhshProperties.Keys.Cast(Of String))
             strValue = Me.mhshProperties.Item(strProperty)
             If OtherOrderLine(strProperty) <> strValue Then
                 ' The quantity names are compared case-insensitively here, but

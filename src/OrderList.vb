@@ -62,13 +62,14 @@ Public Class OrderList
                         End If
 
                     ElseIf objOrderLineElement.Name = "linekey" Then
-                        objOrderLine.LineCollectionKey = objOrderLineElement.ChildNodes(0).Value
+                        objOrderLine.LineCollectionKey = objOrderLineElement.InnerText
                     End If
                 Next
                 ' Added without a collection key; the linekey is kept only on the line itself.
                 mcolOrderLines.Add(objOrderLine)
             Next
         Catch ex As Exception
+            mcolOrderLines = New Microsoft.VisualBasic.Collection
             Console.Write(ex.ToString)
         End Try
     End Sub
@@ -194,8 +195,7 @@ Public Class OrderList
         For Each objOrderLine As OrderLine In mcolOrderLines
             bolCombined = False
             For Each objCleanedOrderLine As OrderLine In colCleanedOrderList
-                ' The comparison uses the incoming line's property names, not those of the
-                ' line already kept.
+                ' The comparison uses the property names of both lines.
                 If objOrderLine.EqualsExcludingQuantity(objCleanedOrderLine) Then
 
                     If objOrderLine.LineType = OrderList.LineType.Item Then

@@ -76,6 +76,8 @@ Public Class OrderListTests
         Assert.Equal("", line("Note"))
         order.LoadFromXML("<order><orderline>")
         Assert.Equal(0, order.Count)
+        order.LoadFromXML("<order><orderline><type>Ticket</type></orderline><orderline><orderlineelement><name>Note</name></orderlineelement></orderline></order>")
+        Assert.Equal(0, order.Count)
     End Sub
 
     <Fact>
