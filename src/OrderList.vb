@@ -156,9 +156,7 @@ Public Class OrderList
         mcolOrderLines.Remove(Index)
     End Sub
     Public Function Item(ByVal Index As String) As Object
-        Dim objReturnObject As Object
-        objReturnObject = mcolOrderLines.Item(Index)
-        Return objReturnObject
+        Return mcolOrderLines.Item(Index)
     End Function
     Public ReadOnly Property Count() As Integer Implements System.Collections.ICollection.Count
         Get
