@@ -145,7 +145,7 @@ Public Class OrderLine
             ' Properties.
             mhshProperties.Item("TransT_intNoOfSeats") = CInt(mhshProperties.Item("TransT_intNoOfSeats")) + QuantityToIncrement
         ElseIf LineType = LineType.Item Then
-            mhshProperties.Item("TransI_decNoOfItems") = CDbl(CType(mhshProperties.Item("TransI_decNoOfItems"), Decimal) + QuantityToIncrement)
+            mhshProperties.Item("TransI_decNoOfItems") = CType(mhshProperties.Item("TransI_decNoOfItems"), Decimal) + QuantityToIncrement
         End If
     End Sub
 End Class
