@@ -40,14 +40,12 @@ Public Class OrderLine
     'Method to write Orderline Elements to XML
     Friend Sub GetOrderLineXML(ByVal Writer As XmlTextWriter)
         Dim strPropertyName As Object
-        Dim strPropertyValue As Object
         ' Hashtable enumeration order is unspecified, so element order in the XML can differ
         ' between runs.
         For Each strPropertyName In mhshProperties.Keys
             Writer.WriteStartElement("orderlineelement")
-            strPropertyValue = mhshProperties(strPropertyName)
             Writer.WriteElementString("name", strPropertyName.ToString)
-            Writer.WriteElementString("value", strPropertyValue.ToString)
+            Writer.WriteElementString("value", mhshProperties(strPropertyName).ToString)
             Writer.WriteEndElement()
         Next
     End Sub
